@@ -356,7 +356,7 @@ Public Class UsagesReporting
             ' path and build date describe the host program.
             .BuildDate = New FileInfo(System.Reflection.Assembly.GetCallingAssembly.Location).LastWriteTime
             .ExecutablePath = System.Reflection.Assembly.GetCallingAssembly.Location
-            .WindowsRoot = IO.Path.GetDirectoryName(Environment.SystemDirectory)
+            .WindowsRoot = Environment.GetFolderPath(Environment.SpecialFolder.Windows)
             .SystemRoot = Environment.SystemDirectory
             .Locale = CultureInfo.CurrentCulture.EnglishName
             .Features = New List(Of FeatureUsages)
