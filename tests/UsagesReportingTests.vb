@@ -13,13 +13,6 @@ Public Class UsagesReportingTests
         File.Delete(mLogPath)
     End Sub
 
-    Private Shared Function NewStrip() As ToolStrip
-        Dim vStrip As New ToolStrip
-        vStrip.Items.Add(New ToolStripButton("Update") With {.Name = "tlsBtnUpdater"})
-        vStrip.Items.Add(New ToolStripButton("Help"))
-        Return vStrip
-    End Function
-
     <Fact>
     Public Sub NewFillsSystemFieldsAndLoadsEnglish()
         Assert.Equal(mUsages.Product_Name, mUsages.ProductName)

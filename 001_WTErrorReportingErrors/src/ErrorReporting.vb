@@ -308,7 +308,7 @@ Partial Public Class ErrorReporting
 			.Version = Product_Version
 			.BuildDate = New FileInfo(Assembly.GetCallingAssembly().Location).LastWriteTime
 			.ExecutablePath = Assembly.GetCallingAssembly().Location
-			.WindowsRoot = Path.GetDirectoryName(Environment.SystemDirectory)
+			.WindowsRoot = Environment.GetFolderPath(Environment.SpecialFolder.Windows)
 			.SystemRoot = Environment.SystemDirectory
 			.Locale = CultureInfo.CurrentCulture.EnglishName
 			.Errors = New List(Of ErrorLog)

@@ -36,7 +36,17 @@ Friend Class DialogAnswerer(Of T As Form)
 
 End Class
 
-Friend Module LogFiles
+Friend Module TestHost
+
+    ''' <summary>
+    ''' A host's tool strip: the item keyed tlsBtnUpdater that the parts put their buttons after.
+    ''' </summary>
+    Friend Function NewStrip() As ToolStrip
+        Dim vStrip As New ToolStrip
+        vStrip.Items.Add(New ToolStripButton("Update") With {.Name = "tlsBtnUpdater"})
+        vStrip.Items.Add(New ToolStripButton("Help"))
+        Return vStrip
+    End Function
 
     ''' <summary>
     ''' Where a library keeps vFileName. Under Mono's test host there is no entry assembly, so
