@@ -152,7 +152,7 @@ Public Class ErrorReportingTests
     End Sub
 
     <Fact>
-    Public Sub ShowSubmitFormRecordsTheDenialOrSends()
+    Public Sub ShowSubmitFormRecordsTheDenialOrSendsTheReport()
         Using vAnswer As New DialogAnswerer(Of frmSubmitErrorReport)(Sub(f) f.btnDontSend.PerformClick())
             mErrors.ShowSubmitForm(Nothing)
         End Using
@@ -161,18 +161,62 @@ Public Class ErrorReportingTests
 
         mErrors.Email = "old@example.org"
         mErrors.Comments = Encoding.UTF8.GetBytes("first")
+        mErrors.AddError("Disk full", "Save")
         Dim vShown As String = Nothing
-        Using vAnswer As New DialogAnswerer(Of frmSubmitErrorReport)(Sub(f)
-                                                                        vShown = f.txtEmail.Text & "|" & f.txtComments.Text
-                                                                        f.txtEmail.Text = "new@example.org"
-                                                                        f.txtComments.Text = "Ça plante"
-                                                                        f.btnSend.PerformClick()
-                                                                    End Sub)
+        Using vServer As New UploadStandIn, vAnswer As New DialogAnswerer(Of frmSubmitErrorReport)(Sub(f)
+                                                                                                      vShown = f.txtEmail.Text & "|" & f.txtComments.Text
+                                                                                                      f.txtEmail.Text = "new@example.org"
+                                                                                                      f.txtComments.Text = "Ça plante"
+                                                                                                      f.btnSend.PerformClick()
+                                                                                                  End Sub)
             mErrors.ShowSubmitForm(Nothing)
+            Assert.True(WaitFor(Function() mErrors.Errors.Count = 0))
+            Assert.Contains("<email>new@example.org</email>", vServer.Stored().Single())
         End Using
         Assert.Equal("old@example.org|first", vShown)
-        Assert.Equal("new@example.org", mErrors.Email)
         Assert.Equal("Ça plante", Encoding.UTF8.GetString(mErrors.Comments))
+    End Sub
+
+    <Fact>
+    Public Sub SubmitReportClearsTheErrorsOnlyWhenTheServerSaysOk()
+        mErrors.AddError("Disk full", "Save")
+        Assert.False(mErrors.SubmitReport())
+        Assert.Single(mErrors.Errors)
+
+        Dim vUnwritable As String = Path.GetTempFileName()
+        Using vServer As New UploadStandIn(vUnwritable)
+            Assert.False(mErrors.SubmitReport())
+            Assert.Contains("POST /error/errorsubmit.php 500 Internal Server Error UPLOAD_ID=YOUR_UPLOAD_ID", vServer.Lines())
+        End Using
+        File.Delete(vUnwritable)
+        Assert.Single(mErrors.Errors)
+
+        Using vServer As New UploadStandIn
+            Assert.True(mErrors.SubmitReport())
+            Assert.Contains("<error>Disk full</error>", vServer.Stored().Single())
+        End Using
+        Assert.Empty(mErrors.Errors)
+        Assert.Contains("<errors />", File.ReadAllText(mLogPath))
+    End Sub
+
+    <Fact>
+    Public Sub SubmitReportInTheBackgroundClearsOnOkAndRetriesTwiceAfterAnError()
+        mErrors.AddError("Disk full", "Save")
+        Dim vUnwritable As String = Path.GetTempFileName()
+        Using vServer As New UploadStandIn(vUnwritable)
+            Assert.True(mErrors.SubmitReport(True))
+            Assert.True(WaitFor(Function() vServer.Requests() = 3))
+            Threading.Thread.Sleep(500)
+            Assert.Equal(3, vServer.Requests())
+        End Using
+        File.Delete(vUnwritable)
+        Assert.Single(mErrors.Errors)
+
+        Using vServer As New UploadStandIn
+            mErrors.SubmitReportOnThread()
+            Assert.True(WaitFor(Function() mErrors.Errors.Count = 0))
+            Assert.Equal(1, vServer.Requests())
+        End Using
     End Sub
 
     <Fact>

@@ -82,6 +82,56 @@ Public Class UsagesReportingTests
     End Sub
 
     <Fact>
+    Public Sub InitUploadsTheCountsEveryPeriodOnceConsentIsGiven()
+        mUsages.Features.Add(New FeatureUsages With {.Name = "Convert", .UsagesCount = 3, .FilesCount = 9})
+        mUsages.IsEnabled = True
+        mUsages.IsDialogShown = True
+        mUsages.LastReportSentOn = Date.Now.AddDays(-mUsages.ReportSubmitDays)
+        mUsages.Save()
+        Using vServer As New UploadStandIn
+            mUsages.Init(NewStrip())
+            Assert.True(WaitFor(Function() mUsages.Features(0).UsagesCount = 0))
+            Assert.Contains("<usagescount>3</usagescount>", vServer.Stored().Single())
+        End Using
+        Assert.True(mUsages.LastReportSentOn > Date.Now.AddMinutes(-1))
+    End Sub
+
+    <Fact>
+    Public Sub SubmitReportZeroesTheCountersOnlyWhenTheServerSaysOk()
+        Dim vSent As Date = New Date(2020, 1, 2)
+        mUsages.Features.Add(New FeatureUsages With {.Name = "Convert", .UsagesCount = 3, .FilesCount = 9})
+        mUsages.LastReportSentOn = vSent
+        Assert.False(mUsages.SubmitReport(False))
+
+        Dim vUnwritable As String = Path.GetTempFileName()
+        Using vServer As New UploadStandIn(vUnwritable)
+            Assert.False(mUsages.SubmitReport(False))
+            mUsages.SubmitReportOnThread()
+            Assert.True(WaitFor(Function() vServer.Requests() = 4))
+        End Using
+        File.Delete(vUnwritable)
+        Assert.Equal(3, mUsages.Features(0).UsagesCount)
+        Assert.Equal(vSent, mUsages.LastReportSentOn)
+
+        Using vServer As New UploadStandIn
+            Assert.True(mUsages.SubmitReport(False))
+            Assert.Equal(0, mUsages.Features(0).UsagesCount)
+            Assert.Equal(0, mUsages.Features(0).FilesCount)
+            Assert.True(mUsages.LastReportSentOn > vSent)
+
+            mUsages.UpdateUsages("Convert", 2)
+            Assert.True(mUsages.SubmitReport(True))
+            Assert.True(WaitFor(Function() mUsages.Features(0).FilesCount = 0))
+
+            mUsages.UpdateUsages("Convert", 2)
+            mUsages.SubmitReportOnThread()
+            Assert.True(WaitFor(Function() mUsages.Features(0).FilesCount = 0))
+            Assert.Equal(3, vServer.Stored().Count)
+            Assert.Contains("<filescount>2</filescount>", vServer.Stored()(2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UpdateUsagesCountsAKnownFeatureOnly()
         mUsages.Features.Add(New FeatureUsages With {.Name = "Convert"})
         mUsages.UpdateUsages("Convert", 5)
