@@ -70,14 +70,12 @@ Module Program
                     Directory.CreateDirectory(vFolder)
                     Dim vTarget As String = Path.Combine(vFolder, Date.Now.ToString("yyyyMMdd-HHmmss-fff") & "-" & Path.GetFileName(vFileName))
                     File.WriteAllBytes(vTarget, Latin1.GetBytes(vContent))
-                    vReply = "OK"
-                    vFileName = vTarget
+                    Console.WriteLine("Stored {0}", vTarget)
                 Catch ex As Exception
                     vStatus = "500 Internal Server Error"
                     vReply = "Cannot store the file"
                 End Try
             End If
-            If vStatus.StartsWith("200") Then Console.WriteLine("Stored {0}", vFileName)
         End If
         Console.WriteLine("{0} {1} {2} UPLOAD_ID={3}", vRequest(0), vPath, vStatus, If(vHeaders.ContainsKey("UPLOAD_ID"), vHeaders("UPLOAD_ID"), ""))
         Send(vStream, String.Format("HTTP/1.1 {0}{1}Content-Type: text/plain{1}Content-Length: {2}{1}Connection: close{1}{1}{3}", vStatus, vbCrLf, vReply.Length, vReply))
