@@ -9,8 +9,7 @@ Public Class ErrorReportingTests
     Private ReadOnly mLogPath As String
 
     Public Sub New()
-        ' Nothing a test starts leaves this machine: uploads go to a closed loopback port.
-        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:9")
+        UploadsGoNowhere()
         mErrors = New ErrorReporting(Nothing)
         mLogPath = LogPath(mErrors, "Errors.Log")
         File.Delete(mLogPath)

@@ -64,6 +64,13 @@ Friend Module TestHost
         Return vDone()
     End Function
 
+    ''' <summary>
+    ''' Points WebClient at a closed loopback port, so that no upload a test starts leaves this machine.
+    ''' </summary>
+    Friend Sub UploadsGoNowhere()
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:9")
+    End Sub
+
     Friend Function LogPath(ByVal vLibrary As Object, ByVal vFileName As String) As String
         Dim vAssembly As Reflection.Assembly = vLibrary.GetType.Assembly
         Dim vCompany As String = DirectCast(Attribute.GetCustomAttribute(vAssembly, GetType(Reflection.AssemblyCompanyAttribute)), Reflection.AssemblyCompanyAttribute).Company
@@ -123,7 +130,7 @@ Friend Class UploadStandIn
     Public Sub Dispose() Implements IDisposable.Dispose
         mProcess.Kill()
         mProcess.WaitForExit()
-        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:9")
+        UploadsGoNowhere()
     End Sub
 
 End Class

@@ -8,8 +8,7 @@ Public Class UsagesReportingTests
     Private ReadOnly mLogPath As String
 
     Public Sub New()
-        ' Nothing a test starts leaves this machine: uploads go to a closed loopback port.
-        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:9")
+        UploadsGoNowhere()
         mUsages = New UsagesReporting(Nothing)
         mLogPath = LogPath(mUsages, "Usages.Log")
         File.Delete(mLogPath)
