@@ -78,16 +78,16 @@ Public Class ErrorReportingTests
     End Sub
 
     <Fact>
-    Public Sub SaveToDiskCopiesTheLogButKeepsAnExistingTarget()
+    Public Sub SaveToDiskCopiesTheLogOverAnExistingTarget()
         mErrors.AddError("Disk full", "Save")
         Dim vTarget As String = Path.GetTempFileName()
         File.Delete(vTarget)
         Assert.True(mErrors.SaveToDisk(vTarget))
         Assert.Equal(File.ReadAllText(mLogPath), File.ReadAllText(vTarget))
 
-        File.WriteAllText(vTarget, "kept")
+        File.WriteAllText(vTarget, "old report")
         Assert.True(mErrors.SaveToDisk(vTarget))
-        Assert.Equal("kept", File.ReadAllText(vTarget))
+        Assert.Equal(File.ReadAllText(mLogPath), File.ReadAllText(vTarget))
         File.Delete(vTarget)
     End Sub
 

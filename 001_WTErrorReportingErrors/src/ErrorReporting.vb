@@ -458,7 +458,7 @@ Partial Public Class ErrorReporting
 
 	''' <summary>
 	''' Maps a language file to its "Error_" sibling in the same folder; for example,
-	''' Lang\French.btu becomes Lang\Error_French.btu. A path already containing "Error_" is
+	''' Lang\French.btu becomes Lang\Error_French.btu. A file name already containing "Error_" is
 	''' used as given. A missing or empty path falls back to built-in English. The result is
 	''' True only when a file was loaded.
 	''' </summary>
@@ -467,7 +467,7 @@ Partial Public Class ErrorReporting
 
 		If (Not String.IsNullOrEmpty(vLanguageFilePath)) Then
 			Dim vErrorBTUFile As String = vLanguageFilePath
-			If (Not vErrorBTUFile.Contains("Error_")) Then
+			If (Not Path.GetFileName(vErrorBTUFile).Contains("Error_")) Then
 				vErrorBTUFile = Path.GetDirectoryName(vLanguageFilePath) & "\" & "Error_" & Path.GetFileName(vLanguageFilePath)
 			End If
 
@@ -610,8 +610,8 @@ Partial Public Class ErrorReporting
 			vErrorReportFilePath = Path.Combine(vErrorReportFilePath, "Errors.Log")
 
 			If File.Exists(vErrorReportFilePath) Then
-				' File.Copy does not overwrite, so an existing target makes the copy throw.
-				File.Copy(vErrorReportFilePath, vDiskFileName)
+				' An existing target is overwritten with the current log.
+				File.Copy(vErrorReportFilePath, vDiskFileName, True)
 			End If
 		Catch ex As Exception
 		End Try

@@ -151,8 +151,12 @@ Public NotInheritable Class SystemInfo
                     Case 6
                         If vVersion.Minor = 0 Then
                             OSName = "Vista"
-                        Else
+                        ElseIf vVersion.Minor = 1 Then
                             OSName = "7"
+                        ElseIf vVersion.Minor = 2 Then
+                            OSName = "8"
+                        Else
+                            OSName = "8.1"
                         End If
                 End Select
         End Select

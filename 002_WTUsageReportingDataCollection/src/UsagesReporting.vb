@@ -763,7 +763,7 @@ Public Class UsagesReporting
 
         If Not String.IsNullOrEmpty(vLanguageFilePath) Then
             Dim vFilePath As String = vLanguageFilePath
-            If Not vFilePath.Contains("Usage_") Then
+            If Not IO.Path.GetFileName(vFilePath).Contains("Usage_") Then
                 vFilePath = IO.Path.GetDirectoryName(vLanguageFilePath) & "\Usage_" & IO.Path.GetFileName(vLanguageFilePath)
             End If
             If IO.File.Exists(vFilePath) Then
