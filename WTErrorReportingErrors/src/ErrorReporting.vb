@@ -365,10 +365,10 @@ Partial Public Class ErrorReporting
 	''' counter then resets. Sleep blocks the thread that raised this event.
 	''' </summary>
 	Private Sub mClient_UploadFileCompleted(ByVal sender As Object, ByVal e As System.Net.UploadFileCompletedEventArgs) Handles mClient.UploadFileCompleted
-		Static mClientBusy As Integer = 0
+		Static retryCount As Integer = 0
 		Try
 			If e.Error Is Nothing Then
-				mClientBusy = 0
+				retryCount = 0
 
 				Dim vResult As String = System.Text.Encoding.UTF8.GetString(e.Result)
 				If (vResult = "OK") Then
@@ -376,14 +376,14 @@ Partial Public Class ErrorReporting
 					Me.Save()
 				End If
 			Else
-				If (mClientBusy < 2) Then
-					mClientBusy = mClientBusy + 1
+				If (retryCount < 2) Then
+					retryCount = retryCount + 1
 
 					Threading.Thread.Sleep(waitTime)
 
 					SubmitReport(True)
 				Else
-					mClientBusy = 0
+					retryCount = 0
 				End If
 			End If
 		Catch ex As Exception

@@ -341,7 +341,7 @@ Public Class UsagesReporting
 
 #End Region
 
-#Region " Constuctors "
+#Region " Constructors "
 
     ''' <summary>
     ''' The argument is never read; it only selects this overload over the serializer's. The new
@@ -485,10 +485,10 @@ Public Class UsagesReporting
 
         Try
 
-            Dim sDirectory As String = GetSystemRoamingFolderPath(Application.ExecutablePath, Application.CompanyName, Application.ProductName)
-            If Not System.IO.Directory.Exists(sDirectory) Then System.IO.Directory.CreateDirectory(sDirectory)
-            If Not System.IO.Directory.Exists(sDirectory) Then System.IO.Directory.CreateDirectory(sDirectory)
-            sDirectory = System.IO.Path.Combine(sDirectory, "Usages.Log")
+            Dim vUsagesFilePath As String = GetSystemRoamingFolderPath(Application.ExecutablePath, Application.CompanyName, Application.ProductName)
+            If Not System.IO.Directory.Exists(vUsagesFilePath) Then System.IO.Directory.CreateDirectory(vUsagesFilePath)
+            If Not System.IO.Directory.Exists(vUsagesFilePath) Then System.IO.Directory.CreateDirectory(vUsagesFilePath)
+            vUsagesFilePath = System.IO.Path.Combine(vUsagesFilePath, "Usages.Log")
 
             Try
 
@@ -498,7 +498,7 @@ Public Class UsagesReporting
                 Try
 
                     vSerializer = New XmlSerializer(Me.GetType)
-                    vWriter = New XmlTextWriter(sDirectory, System.Text.Encoding.UTF8)
+                    vWriter = New XmlTextWriter(vUsagesFilePath, System.Text.Encoding.UTF8)
                     vWriter.Formatting = System.Xml.Formatting.Indented
                     vWriter.WriteStartDocument()
                     ' The comment sits before the root element and has no effect on Load.
@@ -531,12 +531,12 @@ Public Class UsagesReporting
 
         Try
 
-            Dim sDirectory As String = GetSystemRoamingFolderPath(Application.ExecutablePath, Application.CompanyName, Application.ProductName)
-            If Not System.IO.Directory.Exists(sDirectory) Then System.IO.Directory.CreateDirectory(sDirectory)
-            If Not System.IO.Directory.Exists(sDirectory) Then System.IO.Directory.CreateDirectory(sDirectory)
-            sDirectory = System.IO.Path.Combine(sDirectory, "Usages.Log")
+            Dim vUsagesFilePath As String = GetSystemRoamingFolderPath(Application.ExecutablePath, Application.CompanyName, Application.ProductName)
+            If Not System.IO.Directory.Exists(vUsagesFilePath) Then System.IO.Directory.CreateDirectory(vUsagesFilePath)
+            If Not System.IO.Directory.Exists(vUsagesFilePath) Then System.IO.Directory.CreateDirectory(vUsagesFilePath)
+            vUsagesFilePath = System.IO.Path.Combine(vUsagesFilePath, "Usages.Log")
 
-            If File.Exists(sDirectory) Then
+            If File.Exists(vUsagesFilePath) Then
 
                 Dim vUsages As UsagesReporting = Nothing
                 Dim vReader As FileStream = Nothing
@@ -545,7 +545,7 @@ Public Class UsagesReporting
                 Try
 
                     vSerializer = New XmlSerializer(Me.GetType)
-                    Dim vFile As FileInfo = New FileInfo(sDirectory)
+                    Dim vFile As FileInfo = New FileInfo(vUsagesFilePath)
                     If vFile.Exists Then
                         vReader = vFile.OpenRead
                         vUsages = vSerializer.Deserialize(vReader)
@@ -610,12 +610,12 @@ Public Class UsagesReporting
 
             If Save() Then
 
-                Dim sDirectory As String = GetSystemRoamingFolderPath(Application.ExecutablePath, Application.CompanyName, Application.ProductName)
-                If Not System.IO.Directory.Exists(sDirectory) Then System.IO.Directory.CreateDirectory(sDirectory)
-                If Not System.IO.Directory.Exists(sDirectory) Then System.IO.Directory.CreateDirectory(sDirectory)
-                sDirectory = System.IO.Path.Combine(sDirectory, "Usages.Log")
+                Dim vUsagesFilePath As String = GetSystemRoamingFolderPath(Application.ExecutablePath, Application.CompanyName, Application.ProductName)
+                If Not System.IO.Directory.Exists(vUsagesFilePath) Then System.IO.Directory.CreateDirectory(vUsagesFilePath)
+                If Not System.IO.Directory.Exists(vUsagesFilePath) Then System.IO.Directory.CreateDirectory(vUsagesFilePath)
+                vUsagesFilePath = System.IO.Path.Combine(vUsagesFilePath, "Usages.Log")
 
-                If IO.File.Exists(sDirectory) Then
+                If IO.File.Exists(vUsagesFilePath) Then
 
                     If Not mClient Is Nothing Then
                         mClient.Dispose()
@@ -629,7 +629,7 @@ Public Class UsagesReporting
 
                         If Not isAsync Then
 
-                            Dim vByte() As Byte = .UploadFile(vURL, sDirectory)
+                            Dim vByte() As Byte = .UploadFile(vURL, vUsagesFilePath)
                             Dim vResult As String = System.Text.Encoding.UTF8.GetString(vByte)
                             If vResult = "OK" Then
 
@@ -648,7 +648,7 @@ Public Class UsagesReporting
 
                         Else
                             'Code below is async and should be used on a separate thread
-                            .UploadFileAsync(New Uri(vURL), sDirectory)
+                            .UploadFileAsync(New Uri(vURL), vUsagesFilePath)
                             Return True
 
                         End If
@@ -674,10 +674,10 @@ Public Class UsagesReporting
         Try
 
             If Features.Exists(Function(x) x.Name = vFeature) Then
-                Dim vFeaturUsage As FeatureUsages = Features.Find(Function(x) x.Name = vFeature)
-                If Not vFeaturUsage Is Nothing Then
-                    vFeaturUsage.UsagesCount += 1
-                    vFeaturUsage.FilesCount += vTotalFiles
+                Dim vFeatureUsage As FeatureUsages = Features.Find(Function(x) x.Name = vFeature)
+                If Not vFeatureUsage Is Nothing Then
+                    vFeatureUsage.UsagesCount += 1
+                    vFeatureUsage.FilesCount += vTotalFiles
                     Save()
                 End If
             End If
