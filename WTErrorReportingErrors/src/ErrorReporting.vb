@@ -394,21 +394,19 @@ Partial Public Class ErrorReporting
 	''' Returns a clone so the caller can dispose it. Returns Nothing if loading fails.
 	''' </summary>
 	Public Function GetIconSmall() As Image
-		Dim vImage As Image = Nothing
 		Try
 			Return CType(My.Resources.red_error.Clone, Image)
 		Catch ex As Exception
 		End Try
-		Return vImage
+		Return Nothing
 	End Function
 
 	Public Function GetIconBig() As Image
-		Dim vImage As Image = Nothing
 		Try
 			Return CType(My.Resources.errorreporting.Clone, Image)
 		Catch ex As Exception
 		End Try
-		Return vImage
+		Return Nothing
 	End Function
 
 	''' <summary>

@@ -178,8 +178,8 @@ Public NotInheritable Class SystemInfo
     Public Shared Function getOSServicePackLegacy() As String
         Dim vServicePack As String = System.Environment.OSVersion.ServicePack 'ret: "Service Pack X" ou "" 
         ' Null, empty and a single space all mean no service pack.
-        If Not (vServicePack Is Nothing) AndAlso (vServicePack.ToString <> "" AndAlso vServicePack.ToString <> " ") Then
-            Return " " & vServicePack.ToString
+        If Not (vServicePack Is Nothing) AndAlso (vServicePack <> "" AndAlso vServicePack <> " ") Then
+            Return " " & vServicePack
         End If
         Return ""
     End Function

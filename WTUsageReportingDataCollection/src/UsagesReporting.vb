@@ -735,8 +735,7 @@ Public Class UsagesReporting
             Dim vfrmReview As frmReview = New frmReview
             With vfrmReview
                 .Owner = vOwner
-                If .ShowDialog() = Windows.Forms.DialogResult.OK Then
-                End If
+                .ShowDialog()
                 Me.NeverAskForReview = .chkEnabled.Checked
                 Me.LastReivewAskDate = Now
                 Me.NextReviewTargetValue = vTotalFiles + Me.ReviewFileCountLimit
@@ -748,7 +747,6 @@ Public Class UsagesReporting
 
         Catch ex As Exception
 
-        Finally
         End Try
     End Sub
 
