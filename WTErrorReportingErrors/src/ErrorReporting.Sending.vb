@@ -72,8 +72,8 @@ Partial Public Class ErrorReporting
 						.Headers.Add("UPLOAD_ID", "YOUR_UPLOAD_ID")
 
 						If Not isAsync Then
-							Dim vFileContent As Byte() = .UploadFile(vServerURL, vErrorReportFilePath)
-							Dim vResult As String = System.Text.Encoding.UTF8.GetString(vFileContent)
+							Dim vResponse As Byte() = .UploadFile(vServerURL, vErrorReportFilePath)
+							Dim vResult As String = System.Text.Encoding.UTF8.GetString(vResponse)
 							If vResult = "OK" Then
 								_Errors.Clear()
 								Me.Save()
@@ -127,10 +127,10 @@ Partial Public Class ErrorReporting
 			Dim vBody As String = "Note:" + vbCrLf + "Please explain your issues with details if necessary with screenshot of application." + vbCrLf + vbCrLf + vContent
 			' The remaining line breaks are encoded the same way, because a mailto URL cannot
 			' hold raw CR/LF.
-			Dim Url As String = String.Format("mailto:{0}?subject={1}&body={2}", vSupportEmail, String.Format("Support For [ {0} ]", vProductName), vBody.Replace(vbCrLf, "%0A"))
+			Dim Url As String = String.Format("mailto:{0}?subject={1}&body={2}", vSupportEmail, vSubject, vBody.Replace(vbCrLf, "%0A"))
 
-			Dim i As New System.Diagnostics.ProcessStartInfo(Url)
-			System.Diagnostics.Process.Start(i)
+			Dim vStartInfo As New System.Diagnostics.ProcessStartInfo(Url)
+			System.Diagnostics.Process.Start(vStartInfo)
 		Catch ex As Exception
 			' This runs when no mail handler can open the URL, so the address is copied to the
 			' clipboard for the user instead.

@@ -629,8 +629,8 @@ Public Class UsagesReporting
 
                         If Not isAsync Then
 
-                            Dim vByte() As Byte = .UploadFile(vURL, vUsagesFilePath)
-                            Dim vResult As String = System.Text.Encoding.UTF8.GetString(vByte)
+                            Dim vResponse() As Byte = .UploadFile(vURL, vUsagesFilePath)
+                            Dim vResult As String = System.Text.Encoding.UTF8.GetString(vResponse)
                             If vResult = "OK" Then
 
                                 ' Zeroing and then saving makes the next report count only
